@@ -102,6 +102,7 @@ Public Class CubeEmailingService
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Runs one batch synchronously before the timer exists, so startup waits for it.
         ' PostEmails catches its own exceptions.
+        ConSettings.Ccnn = My.Settings.CubeADConnectionString
         PostEmails()
         Try
             ' log a message to the event viewer

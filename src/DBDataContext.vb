@@ -21,7 +21,7 @@ Partial Public Class DBDataContext
     ''' ConSettings.Ccnn instead.
     ''' </summary>
     Public Sub New()
-        MyBase.New(Global.EmailingService.My.MySettings.Default.CubeADConnectionString, mappingSource)
+        MyBase.New(Global.EmailingService.My.Settings.CubeADConnectionString, mappingSource)
         OnCreated
     End Sub
 
