@@ -1,15 +1,16 @@
 #!/bin/bash
 # Starts the stand-ins in the background: SQL Server (stubs/sqlserver.py, data in .run/cubead.db)
 # and the mail server (stubs/smtpserver.py, messages in .run/mail). The first start makes a
-# self-signed certificate for localhost (its own subject, so that one made by another checkout
-# does not stand in its way) and has the machine, and so Mono, trust it.
+# self-signed certificate for localhost (its own subject and file, so that one made by another
+# checkout does not stand in its way) and has the machine, and so Mono, trust it.
 cd "$(dirname "$0")/.." || exit 1
 mkdir -p .run stubs/tls
 if [ ! -f stubs/tls/localhost.crt ]; then
-    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/O=Emailing stand-in $(date +%s%N)/CN=localhost" \
+    stamp=$(date +%s%N)
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/O=Emailing stand-in $stamp/CN=localhost" \
         -addext subjectAltName=DNS:localhost,IP:127.0.0.1 \
         -keyout stubs/tls/localhost.key -out stubs/tls/localhost.crt 2>/dev/null || exit 1
-    cp stubs/tls/localhost.crt /usr/local/share/ca-certificates/emailing-localhost.crt
+    cp stubs/tls/localhost.crt /usr/local/share/ca-certificates/emailing-localhost-$stamp.crt
     update-ca-certificates >/dev/null 2>&1 && cert-sync /etc/ssl/certs/ca-certificates.crt >/dev/null || exit 1
 fi
 listening() { (echo > /dev/tcp/127.0.0.1/$1) 2>/dev/null; }
