@@ -69,14 +69,14 @@ Class ConSettings
         Else
             _bccEmail = x.BCCEmail
         End If
-        ' Missing values fall back to defaults: Office 365 off, port 443, SSL on.
+        ' Missing values fall back to defaults: Office 365 off, port 587 (SMTP submission), SSL on.
         If x.UseOffice365 = Nothing Then
             _useOffice365 = False
         Else
             _useOffice365 = x.UseOffice365
         End If
         If x.Office365Port = Nothing Then
-            _office365Port = 443
+            _office365Port = 587
         Else
             _office365Port = x.Office365Port
         End If

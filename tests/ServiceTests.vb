@@ -106,6 +106,12 @@ Public Class ServiceTests
         Assert.StartsWith("MAIL FROM: service@example.com" & vbLf & "RCPT TO: one@example.com" & vbLf & "LOGIN: service@example.com" & vbLf & "TLS: True", mail)
         Assert.Contains("content-type: text/plain", mail.ToLower())
         Assert.True(CBool(Rows("select sent from ScheduledEmails")(0)(0)))
+
+        ' With no port stored, the branch uses the SMTP submission port.
+        Rows("update Settings_Global set Office365Port = 0; select 1")
+        Email(Now.AddMinutes(-1), "two@example.com")
+        RunService("started")
+        Assert.Contains(Mails(), Function(m) m.StartsWith("MAIL FROM: service@example.com" & vbLf & "RCPT TO: two@example.com" & vbLf & "LOGIN: service@example.com" & vbLf & "TLS: True"))
     End Sub
 
     <Fact>
