@@ -166,11 +166,11 @@ Public Class CubeEmailingService
             Try
                 For Each s As DataRow In h.Rows
 
+                    Dim l As New MailMessage
                     ' Any failure while building one message is logged with its id and skips only
                     ' that row. The row stays unsent and is picked up again on the next run.
                     Try
                         Dim mg As Integer = 0
-                        Dim l As New MailMessage
                         Dim postid As String = CStr(s("id"))
                         l.From = New MailAddress(ConSettings.FromEmail)
                         l.Body = s("BodyText")
@@ -242,6 +242,9 @@ SendAgain:
 
                     Catch pros As Exception
                         Dim pr As Info = New Info(Now & vbCrLf & "Sending failed for email id " & s("id") & "  - " & pros.Message & vbCrLf & pros.StackTrace)
+                    Finally
+                        ' Closes the attachment files.
+                        l.Dispose()
                     End Try
                 Next
 
@@ -250,7 +253,9 @@ SendAgain:
 
                 Dim re As Info = New Info(Now & vbCrLf & "Scheduled email sending failed to process batch - " & ex.Message & vbCrLf & ex.StackTrace)
             Finally
-                ' Runs even when the loop fails, so the error messages recorded so far are saved.
+                ' Runs even when the loop fails, so the client is released and the error messages
+                ' recorded so far are saved.
+                pp.Dispose()
                 t.SubmitChanges()
             End Try
 
