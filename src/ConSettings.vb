@@ -33,8 +33,8 @@ Class ConSettings
     ''' one row, and that exception goes to the caller.
     ''' </summary>
     Public Shared Sub GetConnectionValues()
-        Dim t As New DBDataContext(Ccnn)
-        Dim x = (From c In t.Settings_Globals Select c.ConnectionString, c.ServiceTimerInterval, c.MailServer, c.FromEmail, c.EmailPassword, c.CCEmail, c.BCCEmail, c.UseOffice365, c.Office365Port, c.Office365ssl, c.MailUsername).Single
+        Dim db As New DBDataContext(Ccnn)
+        Dim x = (From c In db.Settings_Globals Select c.ConnectionString, c.ServiceTimerInterval, c.MailServer, c.FromEmail, c.EmailPassword, c.CCEmail, c.BCCEmail, c.UseOffice365, c.Office365Port, c.Office365ssl, c.MailUsername).Single
         ' From here on, connections use the stored string rather than the one first supplied.
         Ccnn = x.ConnectionString
         If x.ServiceTimerInterval = Nothing Then
