@@ -70,8 +70,8 @@ Public Class CubeEmailingService
         Catch ex As Exception
             ' Info writes to the event log in its constructor, so each of these two lines writes
             ' its own entry.
-            Dim jb As Info = New Info(Now & vbCrLf & "Timer Initilaization Failure " & ex.Message & ex.StackTrace)
-            Dim gh As Info = New Info(Now.ToString + "  Timer Initilaization Failure " & ex.Message & ex.StackTrace)
+            Dim firstEntry As Info = New Info(Now & vbCrLf & "Timer Initilaization Failure " & ex.Message & ex.StackTrace)
+            Dim secondEntry As Info = New Info(Now.ToString + "  Timer Initilaization Failure " & ex.Message & ex.StackTrace)
         End Try
     End Sub
 
@@ -82,17 +82,17 @@ Public Class CubeEmailingService
                 ' Disposing before the batch stops this timer from firing again while PostEmails
                 ' is still running.
                 tCheck.Dispose()
-                Dim postInfo As Info = New Info(Now.ToString & " Going into Post Emails ")
+                Dim tickEntry As Info = New Info(Now.ToString & " Going into Post Emails ")
                 PostEmails()
                 tCheck.Dispose()
                 ' The next run comes one full interval later: 5 minutes gives 300000 ms as both
                 ' due time and period.
                 tCheck = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf tCheck_Tick), Nothing, ConSettings.ServiceTimerInterval * 60000, ConSettings.ServiceTimerInterval * 60000)
-            Catch htExp As Exception
+            Catch tickEx As Exception
                 ' After a failure the first retry uses interval × 6000 ms, for example 30000 ms
                 ' for 5 minutes, and then repeats every full interval.
                 tCheck = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf tCheck_Tick), Nothing, ConSettings.ServiceTimerInterval * 6000, ConSettings.ServiceTimerInterval * 60000)
-                Dim hth As Info = New Info(Now.ToString + "  Tick Routine Failure " & htExp.Message & htExp.StackTrace)
+                Dim tickFailureEntry As Info = New Info(Now.ToString + "  Tick Routine Failure " & tickEx.Message & tickEx.StackTrace)
             End Try
         Finally
             GC.Collect()
@@ -106,11 +106,11 @@ Public Class CubeEmailingService
         PostEmails()
         Try
             ' log a message to the event viewer
-            Dim oi As New Info(Now.ToString + "  started")
+            Dim startedEntry As New Info(Now.ToString + "  started")
             CrankTimer()
 
         Catch exOnStart As Exception
-            Dim onstartinfo As New Info(Now.ToString + "  onStart Sub Routine Failure " & exOnStart.Message & exOnStart.StackTrace)
+            Dim onStartEntry As New Info(Now.ToString + "  onStart Sub Routine Failure " & exOnStart.Message & exOnStart.StackTrace)
         End Try
 
     End Sub
@@ -120,8 +120,8 @@ Public Class CubeEmailingService
             ' tCheck is Nothing if the timer never started; the resulting exception is caught and
             ' logged.
             tCheck.Dispose()
-        Catch excetpion As Exception
-            Dim i As New Info(Now.ToString + "  onStop Sub Routine Failure " & excetpion.Message & excetpion.StackTrace)
+        Catch exOnStop As Exception
+            Dim onStopEntry As New Info(Now.ToString + "  onStop Sub Routine Failure " & exOnStop.Message & exOnStop.StackTrace)
         End Try
 
     End Sub
@@ -132,58 +132,54 @@ Public Class CubeEmailingService
             ' Settings are reloaded on every batch, so changes in Settings_Global take effect on
             ' the next run without a restart.
             ConSettings.GetConnectionValues()
-            Dim di As Info = New Info(Now & vbCrLf & "Post emails")
-            Dim t As New DBDataContext(ConSettings.Ccnn)
-            Dim pp As SmtpClient = New SmtpClient
-            Dim h As New DataTable
+            Dim batchEntry As Info = New Info(Now & vbCrLf & "Post emails")
+            Dim db As New DBDataContext(ConSettings.Ccnn)
+            Dim smtp As SmtpClient = New SmtpClient
+            Dim dueEmails As New DataTable
 
             ' Office 365 signs in with FromEmail as the user name and uses the configured port and
             ' SSL. The other branch signs in with MailUsername and keeps SmtpClient's own port and
             ' SSL settings.
             If ConSettings.UseOffice365 Then
-                pp.Host = ConSettings.MailServer
-                pp.Port = ConSettings.Office365Port
-                pp.EnableSsl = ConSettings.Office365ssl
-                pp.UseDefaultCredentials = False
-                Dim b As System.Net.NetworkCredential = New System.Net.NetworkCredential(ConSettings.FromEmail, ConSettings.MailPassword)
-                pp.Credentials = b
+                smtp.Host = ConSettings.MailServer
+                smtp.Port = ConSettings.Office365Port
+                smtp.EnableSsl = ConSettings.Office365ssl
+                smtp.UseDefaultCredentials = False
+                smtp.Credentials = New System.Net.NetworkCredential(ConSettings.FromEmail, ConSettings.MailPassword)
             Else
-                Dim grr As System.Net.NetworkCredential = New System.Net.NetworkCredential(ConSettings.MailUsername, ConSettings.MailPassword)
-                pp.Credentials = grr
-                pp.Host = ConSettings.MailServer
+                smtp.Credentials = New System.Net.NetworkCredential(ConSettings.MailUsername, ConSettings.MailPassword)
+                smtp.Host = ConSettings.MailServer
             End If
 
             Try
-                ' Selects rows that are due and not yet sent. If this query fails, h stays an
-                ' empty table and the batch sends nothing.
-                Dim stp As String = "select * from ScheduledEmails where DateTimeToSend<=@Now and sent=0"
-                h = SqlHelper.ExecuteDataset(ConSettings.Ccnn, CommandType.Text, stp, New SqlParameter("@Now", Now)).Tables(0)
-            Catch ppk As Exception
-                Dim pw As Info = New Info(Now & vbCrLf & "Post Failure - " & ppk.Message & vbCrLf & ppk.StackTrace)
+                ' Selects rows that are due and not yet sent. If this query fails, dueEmails stays
+                ' an empty table and the batch sends nothing.
+                Dim selectSql As String = "select * from ScheduledEmails where DateTimeToSend<=@Now and sent=0"
+                dueEmails = SqlHelper.ExecuteDataset(ConSettings.Ccnn, CommandType.Text, selectSql, New SqlParameter("@Now", Now)).Tables(0)
+            Catch queryEx As Exception
+                Dim queryEntry As Info = New Info(Now & vbCrLf & "Post Failure - " & queryEx.Message & vbCrLf & queryEx.StackTrace)
             End Try
 
 
             Try
-                For Each s As DataRow In h.Rows
+                For Each row As DataRow In dueEmails.Rows
 
-                    Dim l As New MailMessage
+                    Dim message As New MailMessage
                     ' Any failure while building one message is logged with its id and skips only
                     ' that row. The row stays unsent and is picked up again on the next run.
                     Try
-                        Dim mg As Integer = 0
-                        Dim postid As String = CStr(s("id"))
-                        l.From = New MailAddress(ConSettings.FromEmail)
-                        l.Body = s("BodyText")
-                        l.Subject = s("Subject")
-                        If s("FilePath") Is DBNull.Value = False Then
-                            If s("FilePath").ToString <> "" Then
-                                Dim fps As String = s("FilePath").ToString
+                        Dim retries As Integer = 0
+                        Dim postid As String = CStr(row("id"))
+                        message.From = New MailAddress(ConSettings.FromEmail)
+                        message.Body = row("BodyText")
+                        message.Subject = row("Subject")
+                        If row("FilePath") Is DBNull.Value = False Then
+                            If row("FilePath").ToString <> "" Then
+                                Dim filePaths As String = row("FilePath").ToString
                                 ' FilePath holds a comma-separated list of file paths, one
                                 ' attachment each.
-                                Dim ag = fps.Split(",")
-
-                                For Each attach As String In ag
-                                    l.Attachments.Add(New Mail.Attachment(attach))
+                                For Each attach As String In filePaths.Split(",")
+                                    message.Attachments.Add(New Mail.Attachment(attach))
                                 Next
 
                             End If
@@ -192,76 +188,71 @@ Public Class CubeEmailingService
 
                         ' Only "html", ignoring case and surrounding spaces, turns on an HTML
                         ' body.
-                        If s("Format").ToString.ToLower.Trim.Equals("html") Then
-                            l.IsBodyHtml = True
+                        If row("Format").ToString.ToLower.Trim.Equals("html") Then
+                            message.IsBodyHtml = True
                         Else
-                            l.IsBodyHtml = False
+                            message.IsBodyHtml = False
                         End If
 
                         ' Empty entries left by doubled or trailing commas are skipped below.
-                        Dim erw As String = s("Receipients").ToString.Replace(",,", ",")
+                        Dim recipients As String = row("Receipients").ToString.Replace(",,", ",")
 
+                        For Each recipient As String In recipients.Split(",")
 
-                        Dim erwp As String = erw
-                        Dim ewq As String
-
-                        For Each erwq As String In erwp.Split(",")
-
-                            ewq = erwq
-                            If ewq <> "" Then
-                                l.To.Add(ewq)
+                            If recipient <> "" Then
+                                message.To.Add(recipient)
                             End If
                         Next
 
 SendAgain:
                         Try
-                            pp.Send(l)
+                            smtp.Send(message)
                             ' The sent=0 condition means only a row that is still unsent gets
                             ' marked. The timestamp uses local time, as the selection query does.
-                            Dim updt As String = "update ScheduledEmails set sent=1,sentatdatetime=@Now where id=@Id and sent=0"
-                            SqlHelper.ExecuteNonQuery(ConSettings.Ccnn, CommandType.Text, updt, New SqlParameter("@Now", Now), New SqlParameter("@Id", postid))
+                            Dim updateSql As String = "update ScheduledEmails set sent=1,sentatdatetime=@Now where id=@Id and sent=0"
+                            SqlHelper.ExecuteNonQuery(ConSettings.Ccnn, CommandType.Text, updateSql, New SqlParameter("@Now", Now), New SqlParameter("@Id", postid))
                         Catch smtpEx As SmtpException
-                            ' mg starts at 0 and a retry happens while it is at most 3, giving up
-                            ' to 5 send attempts in all.
-                            If mg <= 3 Then
-                                mg = mg + 1
+                            ' retries starts at 0 and a retry happens while it is at most 3,
+                            ' giving up to 5 send attempts in all.
+                            If retries <= 3 Then
+                                retries = retries + 1
                                 GoTo SendAgain
                             Else
                                 ' The error text is only set on the tracked entity; the
                                 ' SubmitChanges in the Finally below writes it to the database.
-                                Dim datarec As ScheduledEmail = (From q As ScheduledEmail In t.ScheduledEmails
+                                Dim datarec As ScheduledEmail = (From q As ScheduledEmail In db.ScheduledEmails
                                                                               Where q.id = postid
                                                                               Select q).First()
                                 datarec.ErrorMessage = smtpEx.Message & "-------" & If(smtpEx.InnerException Is Nothing, "", smtpEx.InnerException.Message) & " s:" & ConSettings.MailServer
                             End If
 
 
-                        Catch wddux As Exception
-                            Dim ghh As Info = New Info(Now & vbCrLf & "Scheduled email Failed to write to Database  - " & wddux.Message & vbCrLf & wddux.StackTrace)
+                        Catch writeEx As Exception
+                            Dim writeEntry As Info = New Info(Now & vbCrLf & "Scheduled email Failed to write to Database  - " & writeEx.Message & vbCrLf & writeEx.StackTrace)
                         End Try
 
-                    Catch pros As Exception
-                        Dim pr As Info = New Info(Now & vbCrLf & "Sending failed for email id " & s("id") & "  - " & pros.Message & vbCrLf & pros.StackTrace)
+                    Catch rowEx As Exception
+                        Dim rowEntry As Info = New Info(Now & vbCrLf & "Sending failed for email id " & row("id") & "  - " & rowEx.Message & vbCrLf & rowEx.StackTrace)
                     Finally
                         ' Closes the attachment files.
-                        l.Dispose()
+                        message.Dispose()
                     End Try
                 Next
 
 
             Catch ex As Exception
 
-                Dim re As Info = New Info(Now & vbCrLf & "Scheduled email sending failed to process batch - " & ex.Message & vbCrLf & ex.StackTrace)
+                Dim batchFailureEntry As Info = New Info(Now & vbCrLf & "Scheduled email sending failed to process batch - " & ex.Message & vbCrLf & ex.StackTrace)
             Finally
                 ' Runs even when the loop fails, so the client is released and the error messages
                 ' recorded so far are saved.
-                pp.Dispose()
-                t.SubmitChanges()
+                smtp.Dispose()
+                db.SubmitChanges()
             End Try
 
         Catch exPosting As Exception
 
-            Dim k As Info = New Info(Now.ToString + "  Post Emails Failure " & exPosting.Message & exPosting.StackTrace)
+            Dim postingEntry As Info = New Info(Now.ToString + "  Post Emails Failure " & exPosting.Message & exPosting.StackTrace)
 
         End Try
 
